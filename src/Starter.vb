@@ -1,7 +1,7 @@
 Imports System.IO
 Imports System.Windows.Forms
 Imports System.Configuration
-Imports ServiceClient
+Imports FenveZa.ServiceClient
 
 Namespace FenveZa
     Class Starter

@@ -70,7 +70,7 @@ namespace FenveZa
             }
         }
 
-        public void DownloadFileIfNeeded(string customerName, string fileName)
+        public void DownloadFileIfNeeded(string customerName, string fileName, bool force = false)
         {
             DateTime serverDate = new DateTime();
             DateTime clientDate = new DateTime();
@@ -78,7 +78,7 @@ namespace FenveZa
             {
                 serverDate = UpdateTime(customerName, @"_FrameworkRK", fileName);
                 clientDate = Conversions.ToDate(LocalUpdateTime(customerName, @"_FrameworkRK" + @"\" + fileName));
-                if (DateTime.Compare(serverDate, clientDate) > 0)
+                if (force || DateTime.Compare(serverDate, clientDate) > 0)
                     DownloadFile(customerName, @"_FrameworkRK" + @"\" + fileName);
             }
             catch (Exception ex)
