@@ -199,15 +199,6 @@ namespace FenveZa
     public class UpdateFile : System.Configuration.ConfigurationElement
     {
 
-        [System.Diagnostics.DebuggerBrowsable(System.Diagnostics.DebuggerBrowsableState.Never)]
-        private string _SourceFile;
-
-        [System.Diagnostics.DebuggerBrowsable(System.Diagnostics.DebuggerBrowsableState.Never)]
-        private string _DestinationFile;
-
-        [System.Diagnostics.DebuggerBrowsable(System.Diagnostics.DebuggerBrowsableState.Never)]
-        private bool _HasResource;
-
         public UpdateFile()
         {
         }
@@ -217,11 +208,11 @@ namespace FenveZa
         {
             get
             {
-                return _SourceFile;
+                return (string)this["source"];
             }
             set
             {
-                _SourceFile = value;
+                this["source"] = value;
             }
         }
 
@@ -230,11 +221,11 @@ namespace FenveZa
         {
             get
             {
-                return _DestinationFile;
+                return (string)this["destination"];
             }
             set
             {
-                _DestinationFile = value;
+                this["destination"] = value;
             }
         }
 
@@ -243,11 +234,11 @@ namespace FenveZa
         {
             get
             {
-                return _HasResource;
+                return (bool)this["hasResource"];
             }
             set
             {
-                _HasResource = value;
+                this["hasResource"] = value;
             }
         }
 
