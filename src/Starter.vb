@@ -9,7 +9,6 @@ Namespace FenveZa
         <STAThread()> _
         Shared Sub Main(ByVal arguments() As String)
             Try
-                Dim forcevar As Boolean = True
                 If System.Environment.OSVersion.Version.Major >= 6 Then
                     SetProcessDPIAware()
                 End If
@@ -20,7 +19,7 @@ Namespace FenveZa
 
                 CleanBackupFolder()
                 If Not ConfigurationManager.AppSettings.GetValues("Client") Is Nothing AndAlso ConfigurationManager.AppSettings.GetValues("Client").Length = 1 Then
-                    DownloadFromWeb(force:=forcevar)
+                    DownloadFromWeb(force:=True)
                 Else
                     DownloadFromLocalNetwork()
                 End If
@@ -123,18 +122,18 @@ Namespace FenveZa
 
         Private Shared Sub ProcessFile(ByVal sourceFile As String, ByVal destFile As String, Optional ByVal subfolder As String = "")
             'To speed up the update process we first check the last write time, and copy the file only if it differs
-            Dim sourceid As Boolean = File.Exists(sourceFile)
-            Dim destfd As Boolean = File.Exists(destFile)
+            Dim sourceExists As Boolean = File.Exists(sourceFile)
+            Dim destExists As Boolean = File.Exists(destFile)
             Dim sourceTime As DateTime
-            If sourceid Then
+            If sourceExists Then
                 sourceTime = File.GetLastWriteTime(sourceFile)
             End If
             Dim destTime As DateTime
-            If destfd Then
+            If destExists Then
                 destTime = File.GetLastWriteTime(destFile)
             End If
-            If sourceid Then
-                If (Not destfd OrElse (sourceTime <> destTime)) Then
+            If sourceExists Then
+                If (Not destExists OrElse (sourceTime <> destTime)) Then
                     If Not String.IsNullOrEmpty(subfolder) AndAlso Not Directory.Exists(subfolder) Then
                         Directory.CreateDirectory(subfolder)
                     End If
