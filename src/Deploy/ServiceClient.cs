@@ -1,7 +1,5 @@
 using System;
 using System.IO;
-using Microsoft.VisualBasic.CompilerServices;
-using Microsoft.VisualBasic;
 
 namespace FenveZa
 {
@@ -77,7 +75,7 @@ namespace FenveZa
             try
             {
                 serverDate = UpdateTime(customerName, @"_FrameworkRK", fileName);
-                clientDate = Conversions.ToDate(LocalUpdateTime(customerName, @"_FrameworkRK" + @"\" + fileName));
+                clientDate = LocalUpdateTime(customerName, @"_FrameworkRK" + @"\" + fileName);
                 if (force || DateTime.Compare(serverDate, clientDate) > 0)
                     DownloadFile(customerName, @"_FrameworkRK" + @"\" + fileName);
             }
@@ -112,7 +110,7 @@ namespace FenveZa
                 Directory.Delete(folder, true);
         }
 
-        private object LocalUpdateTime(string customerName, string itemName)
+        private DateTime LocalUpdateTime(string customerName, string itemName)
         {
             string folder = System.Environment.GetFolderPath(System.Environment.SpecialFolder.ApplicationData);
             string file = Path.Combine(folder, string.Format(@"DraroVo\{0}\{1}", customerName, itemName));
@@ -131,7 +129,7 @@ namespace FenveZa
                 return DateTime.MinValue;
         }
 
-        private void TryWriteFile(string path, byte[] data, int trys = 0)
+        private void TryWriteFile(string path, byte[] data, int tries = 0)
         {
             try
             {
@@ -141,8 +139,8 @@ namespace FenveZa
             {
                 File.Delete(path + ".old");
                 File.Move(path, path + ".old");
-                if (trys == 0)
-                    TryWriteFile(path, data, trys + 1);
+                if (tries == 0)
+                    TryWriteFile(path, data, tries + 1);
             }
         }
 
