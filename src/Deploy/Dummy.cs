@@ -87,23 +87,23 @@ namespace FenveZa
         private void ExecuteShellCmd()
         {
             int i = 0;
-            string appsetingName = "ShellCmd";
+            string appSettingName = "ShellCmd";
 
-            if (ConfigurationManager.AppSettings.GetValues(appsetingName) != null)
-                Interaction.Shell(CmdText(ConfigurationManager.AppSettings.GetValues(appsetingName)[0]),
+            if (ConfigurationManager.AppSettings.GetValues(appSettingName) != null)
+                Interaction.Shell(CmdText(ConfigurationManager.AppSettings.GetValues(appSettingName)[0]),
                     AppWinStyle.Hide,
                     true,
                     1000);
 
-            appsetingName = string.Format("ShellCmd{0}", i);
-            while (ConfigurationManager.AppSettings.GetValues(appsetingName) != null)
+            appSettingName = string.Format("ShellCmd{0}", i);
+            while (ConfigurationManager.AppSettings.GetValues(appSettingName) != null)
             {
-                Interaction.Shell(CmdText(ConfigurationManager.AppSettings.GetValues(appsetingName)[0]),
+                Interaction.Shell(CmdText(ConfigurationManager.AppSettings.GetValues(appSettingName)[0]),
                     AppWinStyle.Hide,
                     true,
                     1000);
                 i++;
-                appsetingName = string.Format("ShellCmd{0}", i);
+                appSettingName = string.Format("ShellCmd{0}", i);
             }
         }
 
@@ -242,7 +242,7 @@ namespace FenveZa
             }
         }
 
-        public void a()
+        public void ClearHasResource()
         {
             this.HasResource = false;
         }
